@@ -266,3 +266,137 @@ Friend Class MazeGod_Hero
         iAnimBounds(3, 1) = 13
     End Sub
 End Class
+
+''' <summary>
+''' The screen the game loop shows.
+''' </summary>
+Friend Enum MazeGodOverallState
+    InMenu
+    InEditor
+    InCharacterSelection
+End Enum
+
+''' <summary>
+''' The editor's mode.
+''' </summary>
+Friend Enum MazeGodState
+    Editing
+    PlayingLevel
+    SavingMap
+    LoadingMap
+End Enum
+
+''' <summary>
+''' The hero's sheet. The editor's top strip assigns its cell index 0 to 5 directly.
+''' </summary>
+Friend Enum MazeGodCharacter
+    Knight = 0
+    YellowGirl = 1
+    BluesBrother = 2
+    GreenGirl = 3
+    Frog = 4
+    Seldador = 5
+End Enum
+
+''' <summary>
+''' The tile sheet. The top strip assigns its cell index less 6, and a saved map stores it as a
+''' number.
+''' </summary>
+Friend Enum MazeGodBackground
+    Level1 = 0
+    level2 = 1
+    level3 = 2
+    level4 = 3
+    level5 = 4
+    level6 = 5
+    level7 = 6
+    level8 = 7
+End Enum
+
+''' <summary>
+''' Indexes the hero's frame ranges, which exist for 0 to 3 only.
+''' </summary>
+Friend Enum MazeGodDirection
+    North = 0
+    South = 1
+    East = 2
+    West = 3
+End Enum
+
+''' <summary>
+''' Indexes the hero's animation speeds.
+''' </summary>
+Friend Enum MazeGodCharacterState
+    Normal = 0
+End Enum
+
+''' <summary>
+''' Each value is the tile's frame in the 16 by 16 sheet; animations use offsets from it. Empty is
+''' no frame and is never drawn.
+''' </summary>
+Friend Enum MazeGodTileType
+    Empty = -1
+    SolidWall = 0
+    Floor = 1
+    Illusion = 16
+    Invisible = 20
+    Key1 = 37
+    Key2 = 42
+    StartLocation = 47
+    Axe = 60
+    Cape = 76
+    Key3 = 80
+    Key4 = 85
+    Scythe = 92
+    MazeExit = 96
+    Candle = 108
+    Hourglass = 123
+    Pick = 124
+    Diamond = 127
+    Blade = 132
+    ElecOff = 138
+    Boots = 139
+    Chainsaw = 140
+    Key5 = 144
+    Shadow = 152
+    ElecOn = 155
+    Tree = 160
+    Vines = 163
+    Clay = 166
+    Electricity = 192
+    Door1 = 196
+    Door2 = 200
+    Door3 = 204
+    Door4 = 212
+    Door5 = 216
+    Transporter1 = 220
+    Eye = 231
+    Trap = 240
+    Transporter2 = 244
+    Transporter3 = 248
+    HalfPotion = 252
+    Potion = 253
+    VerticalPipe = 254
+    HorizontalPipe = 255
+End Enum
+
+''' <summary>
+''' One map cell: a tile on each layer, the tick state of each (0 idle, -1 triggered, -2 done, or
+''' the tick its animation started) and the hazard flags that F2 builds from the map.
+''' </summary>
+Friend Structure MazeGodTile
+    Public Level1Frame As MazeGodTileType
+    Public Level2Frame As MazeGodTileType
+    Public Level1FrameTickStart As Integer
+    Public Level2FrameTickStart As Integer
+    Public TrapNorth As Boolean
+    Public TrapEast As Boolean
+    Public TrapSouth As Boolean
+    Public TrapWest As Boolean
+    Public NSBeam As Boolean
+    Public EWBeam As Boolean
+    Public EYENorth As Boolean
+    Public EYEEast As Boolean
+    Public EYESouth As Boolean
+    Public EYEWest As Boolean
+End Structure

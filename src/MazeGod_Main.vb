@@ -98,6 +98,7 @@ Public Class MazeGod_Main
         ' Each screen loads its images once on entry and clears the other screens' flags, so
         ' returning to a screen reloads its sheets. Without the DoEvents call below, key and mouse
         ' events would never fire.
+        Me.Show()
         Do While Me.Created
             ReadImmediateData()
             If GodState = MazeGodOverallState.InEditor Then
@@ -431,12 +432,12 @@ Public Class MazeGod_Main
 
 
         ' A pending teleport fires once its tick has passed. The hero jumps to the other end of
-        ' the first pair that has an endpoint on the current tile. Dead pairs are not skipped
-        ' here.
+        ' the first live pair that has an endpoint on the current tile.
         If tickCurrent > myHero.TransportMove And myHero.TransportMove > 0 Then
             myHero.TransportMove = 0
             Dim iTrans As Integer
             For iTrans = 0 To iTransCount - 1
+                If arrayTrans(iTrans).Dead Then Continue For
                 If arrayTrans(iTrans).Location1.X = myHero.MapX And arrayTrans(iTrans).Location1.Y = myHero.MapY Then
                     myHero.MapX = arrayTrans(iTrans).Location2.X
                     myHero.MapY = arrayTrans(iTrans).Location2.Y
@@ -2957,6 +2958,7 @@ Public Class MazeGod_Main
 
         Dim i As Integer
         For i = 0 To iTransCount - 1
+            If arrayTrans(i).Dead Then Continue For
             If arrayTrans(i).Location1.X = x And arrayTrans(i).Location1.Y = y Then
                 ' A pending pair has no second pad to erase, so the search stops there.
                 If (arrayTrans(i).Location2.X = -1) Then
