@@ -28,28 +28,40 @@ Friend Class Game
 
     Public Shared Sub Play(ByVal script As Action(Of Game))
         Dim failure As Exception = Nothing
+        Dim player As Thread = Nothing
         Dim starter As New System.Windows.Forms.Timer With {.Interval = 1}
         AddHandler starter.Tick,
             Sub()
                 starter.Stop()
-                Dim player As New Game(Application.OpenForms.OfType(Of MazeGod_Main)().Single(Function(f) Not f.IsDisposed))
-                Dim thread As New Thread(
-                    Sub()
-                        Try
-                            script(player)
-                        Catch ex As Exception
-                            failure = ex
-                        End Try
-                        If Not player.Closed Then player.Run(AddressOf player.Form.Close)
-                    End Sub)
-                thread.IsBackground = True
-                thread.Start()
+                Dim g As New Game(Application.OpenForms.OfType(Of MazeGod_Main)().Single(Function(f) Not f.IsDisposed))
+                player = New Thread(Sub() failure = g.Perform(script))
+                player.IsBackground = True
+                player.Start()
             End Sub
         starter.Start()
         Dim unused As New MazeGod_Main()
         starter.Dispose()
+        Assert.True(player IsNot Nothing, "The game loop never ran.")
+        Assert.True(player.Join(TimeSpan.FromSeconds(10)), "The script outlived the game.")
         If failure IsNot Nothing Then ExceptionDispatchInfo.Capture(failure).Throw()
     End Sub
+
+    ''' <summary>
+    ''' Runs the script, then closes the game if the script left it open.
+    ''' </summary>
+    Private Function Perform(ByVal script As Action(Of Game)) As Exception
+        Try
+            script(Me)
+            Return Nothing
+        Catch ex As Exception
+            Return ex
+        Finally
+            Try
+                If Not Closed Then Run(AddressOf Form.Close)
+            Catch ex As Exception When Closed
+            End Try
+        End Try
+    End Function
 
     Public ReadOnly Property Closed() As Boolean
         Get
@@ -162,9 +174,10 @@ Friend Class Game
     ''' Holds a key for two frames.
     ''' </summary>
     Public Sub Tap(ByVal key As Keys)
-        Raise("OnKeyDown", New KeyEventArgs(key))
-        NextFrame()
-        If Not Closed Then Raise("OnKeyUp", New KeyEventArgs(key))
+        Hold(key, Function()
+                      NextFrame()
+                      Return True
+                  End Function)
     End Sub
 
     Public Sub Type(ByVal text As String)

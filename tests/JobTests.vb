@@ -291,8 +291,7 @@ Public Class JobTests
                       Assert.Equal(1, g.Field(Of Integer)("iJewelCount"))
                       Assert.True(g.Map(31, 30).EYEEast)
 
-                      g.Hold(Keys.Right, Function() True)
-                      g.NextFrame()
+                      g.Tap(Keys.Right)
                       Assert.Equal(15, hero.MapX)
                       g.Hold(Keys.Left, Function() hero.MapX = 14)
                   End Sub)
