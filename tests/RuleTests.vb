@@ -148,7 +148,7 @@ Public Class RuleTests
                    Assert.True(g.CanMove(30, 30))
                    Assert.True(g.CanMove(31, 30))
                    Assert.True(hero.ElecOn)
-                   Assert.Equal({False, False}, g.Run(Function() New Boolean() {CBool(g.Form.CanMove(30, 30, False, False, False, False)), CBool(g.Form.CanMove(40, 40, False, False, False, False))}))
+                   Assert.Equal({False, False}, g.Run(Function() New Boolean() {g.CanMove(30, 30), g.CanMove(40, 40)}))
                    Assert.Equal(2.0F, hero.HP)
                    g.WaitFor(Function() hero.InjuredTick = 0)
                    Assert.True(g.CanMove(32, 30))
@@ -164,15 +164,15 @@ Public Class RuleTests
                    g.Lay(30, 30, MazeGodTileType.HorizontalPipe)
                    g.Lay(32, 30, MazeGodTileType.Transporter2)
                    ' The loop follows a pipe and starts a teleport by itself, so each run of checks
-                   ' goes in one Invoke.
+                   ' goes in one Invoke (g.CanMove runs inline on the loop's thread).
                    Dim checks As Boolean() = g.Run(
                        Function()
-                           Dim entered As Boolean = CBool(g.Form.CanMove(30, 30, False, False, True, False)) And hero.InPipe
+                           Dim entered As Boolean = g.CanMove(30, 30, east:=True) And hero.InPipe
                            hero.AutoEast = True
-                           Dim turned As Boolean = CBool(g.Form.CanMove(30, 29, True, False, False, False))
-                           Dim left As Boolean = CBool(g.Form.CanMove(31, 30, False, False, True, False)) And Not (hero.InPipe Or hero.AutoEast)
-                           Dim padded As Boolean = CBool(g.Form.CanMove(32, 30, False, False, False, False)) And hero.TransportingTicks = -1
-                           Return {entered, turned, left, padded, CBool(g.Form.CanMove(40, 40, False, False, False, False))}
+                           Dim turned As Boolean = g.CanMove(30, 29, north:=True)
+                           Dim left As Boolean = g.CanMove(31, 30, east:=True) And Not (hero.InPipe Or hero.AutoEast)
+                           Dim padded As Boolean = g.CanMove(32, 30) And hero.TransportingTicks = -1
+                           Return {entered, turned, left, padded, g.CanMove(40, 40)}
                        End Function)
                    Assert.Equal({True, False, True, True, False}, checks)
                End Sub)
