@@ -1930,10 +1930,12 @@ Public Class MazeGod_Main
     Public Sub RestoreSurfaces()
         Dim sd As New SurfaceDescription
 
-        ' Restores every surface, then reloads the character sheet.
+        ' Restores every surface, then reloads every sheet loaded so far.
         draw.RestoreAllSurfaces()
 
-        ssCharacter.Reload()
+        For Each ss As SpriteStorage In New SpriteStorage() {ssCharacter, ssBackGround, ssEdMenu, ssEdCharPics, ssNumbers, ssMainMenu, ssCharSelect}
+            If ss.surfaceAnimation IsNot Nothing Then ss.Reload()
+        Next
 
     End Sub
 
@@ -2171,9 +2173,9 @@ Public Class MazeGod_Main
                         Map(col, row).EYESouth = False
                         Map(col, row).EYEWest = False
 
-                        ' The jewel count is taken only here. Collecting a diamond decrements it,
-                        ' and 0 makes the exit flash.
-                        If (Map(col, row).Level2Frame = MazeGodTileType.Diamond) Then iJewelCount += 1
+                        ' The jewel count is taken only here, of the diamonds not yet taken.
+                        ' Collecting a diamond decrements it, and 0 makes the exit flash.
+                        If (Map(col, row).Level2Frame = MazeGodTileType.Diamond) And Map(col, row).Level2FrameTickStart <> -2 Then iJewelCount += 1
 
                         ' Only open tiles get blade side flags, one for each adjacent blade. The
                         ' neighbour lookups wrap across map edges.
@@ -2397,6 +2399,7 @@ Public Class MazeGod_Main
                 myHero.HaveAxe = True
                 Return True
             Case MazeGodTileType.Diamond
+                If Map(newMapX, newMapY).Level2FrameTickStart = -2 Then Return True
                 Map(newMapX, newMapY).Level2FrameTickStart = -2
                 iJewelCount -= 1
                 Return True
@@ -2407,16 +2410,19 @@ Public Class MazeGod_Main
                 Map(newMapX, newMapY).Level2FrameTickStart = -2
                 Return True
             Case MazeGodTileType.Boots
+                If Map(newMapX, newMapY).Level2FrameTickStart = -2 Then Return True
                 Map(newMapX, newMapY).Level2FrameTickStart = -2
                 myHero.HaveBoots = True
                 myHero.BootStart = -1
                 Return True
             Case MazeGodTileType.Hourglass
+                If Map(newMapX, newMapY).Level2FrameTickStart = -2 Then Return True
                 Map(newMapX, newMapY).Level2FrameTickStart = -2
                 myHero.HaveHourglass = True
                 myHero.HourglassStart = -1
                 Return True
             Case MazeGodTileType.Cape
+                If Map(newMapX, newMapY).Level2FrameTickStart = -2 Then Return True
                 Map(newMapX, newMapY).Level2FrameTickStart = -2
                 ' The cape adds three hearts and refills HP to the new maximum.
                 myHero.MaxHP += 3

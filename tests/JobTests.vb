@@ -13,6 +13,14 @@ Public Class JobTests
                       Assert.Equal(MazeGodOverallState.InMenu, g.Field(Of MazeGodOverallState)("GodState"))
                       Assert.Equal(New Rectangle(0, 0, 800, 600), g.Run(Function() g.Form.Bounds))
                       Assert.True(g.Run(Function() g.Form.Visible))
+
+                      ' Lost surfaces: the menu's sheet is read again, and the editor's, not yet
+                      ' loaded, are left alone.
+                      Dim menu As SpriteStorage = g.Field(Of SpriteStorage)("ssMainMenu")
+                      Dim sheet As Object = menu.surfaceAnimation
+                      g.SetField("needRestore", True)
+                      g.NextFrame()
+                      Assert.NotSame(sheet, menu.surfaceAnimation)
                   End Sub)
     End Sub
 
@@ -294,6 +302,10 @@ Public Class JobTests
                       g.Tap(Keys.Right)
                       Assert.Equal(15, hero.MapX)
                       g.Hold(Keys.Left, Function() hero.MapX = 14)
+
+                      Assert.True(g.CanMove(40, 40))
+                      g.Tap(Keys.F2)
+                      Assert.Equal(0, g.Field(Of Integer)("iJewelCount"))
                   End Sub)
     End Sub
 

@@ -41,6 +41,15 @@ Public Class RuleTests
                        Assert.True(item.Value.Invoke(), item.Key.ToString())
                        Assert.Equal(-2, g.Map(32, 30).Level2FrameTickStart)
                    Next
+                   ' A taken item (-2) gives nothing again when the hero walks over it.
+                   g.Run(Sub()
+                             hero.HaveBoots = False
+                             hero.HaveHourglass = False
+                         End Sub)
+                   Assert.True(g.CanMove(32, 30))
+                   g.Lay(32, 30, MazeGodTileType.Boots, -2)
+                   Assert.True(g.CanMove(32, 30))
+                   Assert.False(hero.HaveBoots Or hero.HaveHourglass)
 
                    g.Lay(32, 31, MazeGodTileType.Potion)
                    Assert.True(g.CanMove(32, 31))
@@ -49,10 +58,12 @@ Public Class RuleTests
                    g.SetField("iJewelCount", 2)
                    g.Lay(33, 30, MazeGodTileType.Diamond)
                    Assert.True(g.CanMove(33, 30))
+                   Assert.True(g.CanMove(33, 30))
                    Assert.Equal(1, g.Field(Of Integer)("iJewelCount"))
 
                    g.Run(Sub() hero.HP = 2)
                    g.Lay(34, 30, MazeGodTileType.Cape)
+                   Assert.True(g.CanMove(34, 30))
                    Assert.True(g.CanMove(34, 30))
                    Assert.True(hero.HaveCape)
                    Assert.Equal(6, hero.MaxHP)
