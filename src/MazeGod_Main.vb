@@ -81,7 +81,7 @@ Public Class MazeGod_Main
         myBackground = MazeGodBackground.Level1
         StartDirectInput()
 
-        myHero = New MazeGod_Hero(numRandom, numRandom, MazeGodDirection.South, MazeGodCharacterState.Normal, 15, 15)
+        myHero = New MazeGod_Hero(100, 100, MazeGodDirection.South, MazeGodCharacterState.Normal, 15, 15)
 
         fpsStartTick = Environment.TickCount
         fpsCount = 0.0
@@ -235,7 +235,7 @@ Public Class MazeGod_Main
         ssEdMenu.SetDrawObject = draw
         ssEdMenu.SpriteDiameter = -1
         ssEdMenu.SpriteHeight = 20
-        ssEdMenu.SpriteWidth = numRandom
+        ssEdMenu.SpriteWidth = 100
         ssEdMenu.FileName = Application.StartupPath.ToString & "\editormenu.bmp"
 
         ssEdCharPics.NumXCells = 6
@@ -600,9 +600,9 @@ Public Class MazeGod_Main
 
         ' Step duration in ms: 100 while editing or in a pipe, 200 with boots, 400 otherwise.
         If myState = MazeGodState.Editing Then
-            myHero.MySpeed = numRandom
+            myHero.MySpeed = 100
         ElseIf myHero.InPipe Then
-            myHero.MySpeed = numRandom
+            myHero.MySpeed = 100
         ElseIf myHero.HaveBoots Then
             myHero.MySpeed = 200
         Else
@@ -1738,7 +1738,7 @@ Public Class MazeGod_Main
             back.DrawFast(700, 20, ssEdMenu.surfaceAnimation, ssEdMenu.Frame(i), DrawFastFlags.DoNotWait)
 
             i = IIf(WhatToDraw = MazeGodTileType.SolidWall, 16, 17)
-            back.DrawFast(700, numRandom, ssEdMenu.surfaceAnimation, ssEdMenu.Frame(i), DrawFastFlags.DoNotWait)
+            back.DrawFast(700, 100, ssEdMenu.surfaceAnimation, ssEdMenu.Frame(i), DrawFastFlags.DoNotWait)
 
             i = IIf(WhatToDraw = MazeGodTileType.Illusion, 24, 25)
             back.DrawFast(700, 120, ssEdMenu.surfaceAnimation, ssEdMenu.Frame(i), DrawFastFlags.DoNotWait)
@@ -1803,7 +1803,7 @@ Public Class MazeGod_Main
             i = IIf(WhatToDraw = MazeGodTileType.Door5, 184, 185)
             back.DrawFast(700, 520, ssEdMenu.surfaceAnimation, ssEdMenu.Frame(i), DrawFastFlags.DoNotWait)
 
-            i = IIf(WhatToDraw = MazeGodTileType.Diamond, numFrames, 193)
+            i = IIf(WhatToDraw = MazeGodTileType.Diamond, 192, 193)
             back.DrawFast(700, 540, ssEdMenu.surfaceAnimation, ssEdMenu.Frame(i), DrawFastFlags.DoNotWait)
 
             i = IIf(WhatToDraw = MazeGodTileType.Candle, 200, 201)
