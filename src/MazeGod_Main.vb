@@ -786,15 +786,15 @@ Public Class MazeGod_Main
 
                     Case MazeGodTileType.StartLocation
                         If myState = MazeGodState.Editing Then
-                            k = 47
+                            k = MazeGodTileType.StartLocation
                         End If
                     Case MazeGodTileType.Axe
                         If Map(i, j).Level2FrameTickStart = 0 Then
-                            k = 60
+                            k = MazeGodTileType.Axe
                         End If
                     Case MazeGodTileType.Hourglass
                         If Map(i, j).Level2FrameTickStart = 0 Then
-                            k = 123
+                            k = MazeGodTileType.Hourglass
                         End If
                     Case MazeGodTileType.MazeExit
                         ' With no jewels left, the exit alternates between two frames. The flag
@@ -803,11 +803,11 @@ Public Class MazeGod_Main
                             If bExitFlash Then
                                 k = 112
                             Else
-                                k = 96
+                                k = MazeGodTileType.MazeExit
                             End If
                             bExitFlash = Not bExitFlash
                         Else
-                            k = 96
+                            k = MazeGodTileType.MazeExit
                         End If
                     Case MazeGodTileType.Transporter1, MazeGodTileType.Transporter2, MazeGodTileType.Transporter3
                         ' Every transporter pad shares one cycle on the hero's TransporterTick.
@@ -833,7 +833,7 @@ Public Class MazeGod_Main
                         End If
                     Case MazeGodTileType.Candle
                         If Map(i, j).Level2FrameTickStart = 0 Then
-                            k = 108
+                            k = MazeGodTileType.Candle
                         End If
                     Case MazeGodTileType.VerticalPipe, MazeGodTileType.HorizontalPipe
                         k = Map(i, j).Level2Frame
@@ -900,13 +900,13 @@ Public Class MazeGod_Main
 
                     Case MazeGodTileType.ElecOff
                         If myHero.ElecOn Then
-                            k = 138
+                            k = MazeGodTileType.ElecOff
                         Else
                             k = 153
                         End If
                     Case MazeGodTileType.ElecOn
                         If myHero.ElecOn Then
-                            k = 155
+                            k = MazeGodTileType.ElecOn
                         Else
                             k = 154
                         End If
@@ -940,11 +940,11 @@ Public Class MazeGod_Main
 
                     Case MazeGodTileType.Cape
                         If Map(i, j).Level2FrameTickStart = 0 Then
-                            k = 76
+                            k = MazeGodTileType.Cape
                         End If
                     Case MazeGodTileType.Boots
                         If Map(i, j).Level2FrameTickStart = 0 Then
-                            k = 139
+                            k = MazeGodTileType.Boots
                         End If
                     Case MazeGodTileType.Eye
                         If myHero.EyeTick = 0 Then
@@ -1045,15 +1045,15 @@ Public Class MazeGod_Main
                         End If
                     Case MazeGodTileType.Chainsaw
                         If Map(i, j).Level2FrameTickStart = 0 Then
-                            k = 140
+                            k = MazeGodTileType.Chainsaw
                         End If
                     Case MazeGodTileType.Pick
                         If Map(i, j).Level2FrameTickStart = 0 Then
-                            k = 124
+                            k = MazeGodTileType.Pick
                         End If
                     Case MazeGodTileType.Scythe
                         If Map(i, j).Level2FrameTickStart = 0 Then
-                            k = 92
+                            k = MazeGodTileType.Scythe
                         End If
                     Case MazeGodTileType.Clay, MazeGodTileType.Tree, MazeGodTileType.Vines
                         If Map(i, j).Level2FrameTickStart = 0 Then
@@ -1616,15 +1616,15 @@ Public Class MazeGod_Main
 
 
         DrawNumbers(iJewelCount, 50, back)
-        If myHero.HaveAxe Then back.DrawFast(0, 10, ssBackGround.surfaceAnimation, ssCharacter.Frame(60), DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
-        If myHero.HavePick Then back.DrawFast(0, 60, ssBackGround.surfaceAnimation, ssCharacter.Frame(124), DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
-        If myHero.HaveScythe Then back.DrawFast(0, 110, ssBackGround.surfaceAnimation, ssCharacter.Frame(92), DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
-        If myHero.HaveChainSaw Then back.DrawFast(0, 160, ssBackGround.surfaceAnimation, ssCharacter.Frame(140), DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
-        If myHero.HaveKey1 Then back.DrawFast(0, 210, ssBackGround.surfaceAnimation, ssCharacter.Frame(37), DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
-        If myHero.HaveKey2 Then back.DrawFast(0, 260, ssBackGround.surfaceAnimation, ssCharacter.Frame(42), DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
-        If myHero.HaveKey3 Then back.DrawFast(0, 310, ssBackGround.surfaceAnimation, ssCharacter.Frame(80), DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
-        If myHero.HaveKey4 Then back.DrawFast(0, 360, ssBackGround.surfaceAnimation, ssCharacter.Frame(85), DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
-        If myHero.HaveKey5 Then back.DrawFast(0, 410, ssBackGround.surfaceAnimation, ssCharacter.Frame(144), DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
+        If myHero.HaveAxe Then back.DrawFast(0, 10, ssBackGround.surfaceAnimation, ssCharacter.Frame(MazeGodTileType.Axe), DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
+        If myHero.HavePick Then back.DrawFast(0, 60, ssBackGround.surfaceAnimation, ssCharacter.Frame(MazeGodTileType.Pick), DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
+        If myHero.HaveScythe Then back.DrawFast(0, 110, ssBackGround.surfaceAnimation, ssCharacter.Frame(MazeGodTileType.Scythe), DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
+        If myHero.HaveChainSaw Then back.DrawFast(0, 160, ssBackGround.surfaceAnimation, ssCharacter.Frame(MazeGodTileType.Chainsaw), DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
+        If myHero.HaveKey1 Then back.DrawFast(0, 210, ssBackGround.surfaceAnimation, ssCharacter.Frame(MazeGodTileType.Key1), DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
+        If myHero.HaveKey2 Then back.DrawFast(0, 260, ssBackGround.surfaceAnimation, ssCharacter.Frame(MazeGodTileType.Key2), DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
+        If myHero.HaveKey3 Then back.DrawFast(0, 310, ssBackGround.surfaceAnimation, ssCharacter.Frame(MazeGodTileType.Key3), DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
+        If myHero.HaveKey4 Then back.DrawFast(0, 360, ssBackGround.surfaceAnimation, ssCharacter.Frame(MazeGodTileType.Key4), DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
+        If myHero.HaveKey5 Then back.DrawFast(0, 410, ssBackGround.surfaceAnimation, ssCharacter.Frame(MazeGodTileType.Key5), DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
 
         ' InjuredTick 0 means unhurt. 1 means hit this frame, and is replaced with the tick when
         ' drawn. While it is non-zero, further damage checks and CanMove are blocked for 500 ms.
