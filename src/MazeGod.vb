@@ -70,7 +70,6 @@ Friend Class SpriteStorage
     End Property
 
     Public Sub Load()
-        Dim K As Microsoft.DirectX.DirectDraw.ColorKey = Nothing
         ' ReDim takes an upper bound, so this makes one more element than there are frames.
         ' The last element stays empty.
         ReDim Frame(iNumFrames)
@@ -82,7 +81,7 @@ Friend Class SpriteStorage
         Next
         myDescription.Clear()
         surfaceAnimation = New Microsoft.DirectX.DirectDraw.Surface(FileName, myDescription, myDraw)
-        surfaceAnimation.SetColorKey(Microsoft.DirectX.DirectDraw.ColorKeyFlags.SourceDraw, K)
+        surfaceAnimation.SetColorKey(Microsoft.DirectX.DirectDraw.ColorKeyFlags.SourceDraw, Nothing)
     End Sub
 
     Public Sub Reload()

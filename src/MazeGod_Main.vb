@@ -160,7 +160,6 @@ Public Class MazeGod_Main
     Private Sub InitDirectDraw()
         Dim SD As New SurfaceDescription
         Dim ddsCaps As New SurfaceCaps
-        Dim ddck As New ColorKey
 
         draw = New Microsoft.DirectX.DirectDraw.Device()
 
@@ -636,10 +635,6 @@ Public Class MazeGod_Main
 
         Dim extraX As Integer = 0
         Dim extraY As Integer = 0
-        Dim moveEast As Boolean = False
-
-
-        Dim oldOffset As Single = sinLastOffset
 
         If myHero.Moving Then
             If myHero.Direction = MazeGodDirection.East Then
@@ -649,23 +644,19 @@ Public Class MazeGod_Main
                 ' conversion rounds to -12.
                 extraX = (myHero.MovingStartTick - tickCurrent) / myHero.MySpeed * 50
                 sinLastOffset = extraX
-                moveEast = True
             ElseIf myHero.Direction = MazeGodDirection.West Then
                 ' Moving west, the offset runs from -50 up to 0. An extra column is added on the
                 ' left (minCol - 1) so no gap shows as the view slides right.
                 extraX = -50 - (myHero.MovingStartTick - tickCurrent) / myHero.MySpeed * 50
                 sinLastOffset = -extraX
-                moveEast = True
             ElseIf myHero.Direction = MazeGodDirection.North Then
                 ' North mirrors west on the vertical axis: -50 rising to 0, with one extra row
                 ' added above.
                 extraY = -50 - (myHero.MovingStartTick - tickCurrent) / myHero.MySpeed * 50
                 sinLastOffset = -extraY
-                moveEast = False
             ElseIf myHero.Direction = MazeGodDirection.South Then
                 extraY = (myHero.MovingStartTick - tickCurrent) / myHero.MySpeed * 50
                 sinLastOffset = extraY
-                moveEast = False
             End If
         Else
             sinLastOffset = -1
@@ -1922,13 +1913,11 @@ Public Class MazeGod_Main
         If rowBottom - rowTop > 0 And rowRight - rowLeft > 0 Then
             Return (New Rectangle(rowLeft, rowTop, rowRight - rowLeft, rowBottom - rowTop))
         Else
-            Dim emptyRect As New Rectangle
-            Return emptyRect
+            Return Rectangle.Empty
         End If
     End Function
 
     Public Sub RestoreSurfaces()
-        Dim sd As New SurfaceDescription
 
         ' Restores every surface, then reloads every sheet loaded so far.
         draw.RestoreAllSurfaces()
@@ -1950,7 +1939,6 @@ Public Class MazeGod_Main
         Try
             diDevice.SetCooperativeLevel(Me, Form)
         Catch ex As InputException
-            Dim IEx As InputException = CType(ex, InputException)
             MessageBox.Show("SetCooperativeLevel() returned " & _
              "ErrorCode.Unsupported." & ControlChars.Lf & _
              "For security reasons, background keyboard" & _
@@ -1992,7 +1980,6 @@ Public Class MazeGod_Main
         Try
             diDevice.Acquire()
         Catch ex As InputException
-            Dim IEx As InputException = CType(ex, InputException)
             Exit Sub
         End Try
         Try
@@ -2826,7 +2813,6 @@ Public Class MazeGod_Main
                     If k < 0 Then k = Mapsizey + k
                     If k > Mapsizey - 1 Then k = k - Mapsizey
 
-                    Dim bAddNew As Boolean = True
                     If (Not (bDrawFirst) And ((Map(j, k).Level2Frame = MazeGodTileType.Transporter1) Or (Map(j, k).Level2Frame = MazeGodTileType.Transporter2) Or (Map(j, k).Level2Frame = MazeGodTileType.Transporter3))) Then
                         RemoveTransporterLink(j, k)
                     End If
@@ -2988,9 +2974,8 @@ Public Class MazeGod_Main
     ''' Else rectangle.
     ''' </summary>
     Private Sub DrawNumbers(ByVal number As Integer, ByVal startPositionX As Integer, ByRef back As Surface)
-        Dim ones, hundreds, tens, thousands As Integer
+        Dim ones, hundreds, tens As Integer
         Dim remaining As Integer = number
-        thousands = 0
         hundreds = 0
         tens = 0
         ones = 0
