@@ -463,13 +463,13 @@ Public Class MazeGod_Main
         Dim maxRow As Integer
         Dim minCol As Integer
         Dim maxCol As Integer
-        Dim bHkind As Boolean
+        Dim bClipped As Boolean
         Dim iWesternStart As Integer
         Dim iEasternStart As Integer
         Dim iUse As Integer
 
         Dim rectOrig As Rectangle
-        Dim bKindaBeam As Boolean
+        Dim bDrawBeam As Boolean
 
 
         Dim speedFactor As Integer = 1
@@ -706,13 +706,13 @@ Public Class MazeGod_Main
                 If j > Mapsizey - 1 Then j = j - Mapsizey
 
                 ' While scrolling, the outermost column or row on the travel axis sticks out of
-                ' the play window. bHkind routes those tiles through GetClippedRect.
-                bHkind = False
+                ' the play window. bClipped routes those tiles through GetClippedRect.
+                bClipped = False
                 If myHero.Moving Then
                     If myHero.Direction = MazeGodDirection.East Or myHero.Direction = MazeGodDirection.West Then
-                        If xCol = minCol Or xCol = maxCol Then bHkind = True
+                        If xCol = minCol Or xCol = maxCol Then bClipped = True
                     ElseIf myHero.Direction = MazeGodDirection.North Or myHero.Direction = MazeGodDirection.South Then
-                        If yCol = minRow Or yCol = maxRow Then bHkind = True
+                        If yCol = minRow Or yCol = maxRow Then bClipped = True
                     End If
                 End If
 
@@ -725,7 +725,7 @@ Public Class MazeGod_Main
                 drawY = StartY
 
                 If Map(i, j).Level1Frame <> MazeGodTileType.Empty Then
-                    If bHkind Then
+                    If bClipped Then
                         rectOrig = GetClippedRect(drawX, drawY, ssBackGround.Frame(Map(i, j).Level1Frame))
                         If Not rectOrig.IsEmpty Then back.DrawFast(drawX, drawY, ssBackGround.surfaceAnimation, rectOrig, DrawFastFlags.DoNotWait)
                         drawX = StartX
@@ -1195,7 +1195,7 @@ Public Class MazeGod_Main
 
 
                 If k <> -1 Then
-                    If bHkind Then
+                    If bClipped Then
                         rectOrig = GetClippedRect(drawX, drawY, ssBackGround.Frame(k))
                         If Not rectOrig.IsEmpty Then
                             back.DrawFast(drawX, drawY, ssBackGround.surfaceAnimation, rectOrig, DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
@@ -1217,19 +1217,19 @@ Public Class MazeGod_Main
                     If Map(i, j).EYEEast = True Then
                         iWesternStart = i
                         l = j
-                        bKindaBeam = False
+                        bDrawBeam = False
                         For iWesternStart = i - 1 To i - 5 Step -1
                             k = iWesternStart
                             MapConstrain(k, l)
                             If Map(k, l).Level2Frame = MazeGodTileType.Eye Then
                                 If iWesternStart < myHero.MapX Then
-                                    bKindaBeam = True
+                                    bDrawBeam = True
                                 End If
                                 Exit For
                             End If
 
                         Next iWesternStart
-                        If bKindaBeam Then
+                        If bDrawBeam Then
                             If i = myHero.MapX And j = myHero.MapY Then
                                 iNumberOfEyes += 1
                             End If
@@ -1243,7 +1243,7 @@ Public Class MazeGod_Main
                             Else
                                 k = 118
                             End If
-                            If bHkind Then
+                            If bClipped Then
                                 rectOrig = GetClippedRect(drawX, drawY, ssBackGround.Frame(k))
                                 If Not rectOrig.IsEmpty Then back.DrawFast(drawX, drawY, ssBackGround.surfaceAnimation, rectOrig, DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
 
@@ -1263,19 +1263,19 @@ Public Class MazeGod_Main
                     If Map(i, j).EYEWest = True Then
                         iEasternStart = i
                         l = j
-                        bKindaBeam = False
+                        bDrawBeam = False
                         For iEasternStart = i + 1 To i + 5
                             k = iEasternStart
                             MapConstrain(k, l)
                             If Map(k, l).Level2Frame = MazeGodTileType.Eye Then
                                 If iEasternStart > myHero.MapX Then
-                                    bKindaBeam = True
+                                    bDrawBeam = True
                                 End If
                                 Exit For
                             End If
 
                         Next iEasternStart
-                        If bKindaBeam Then
+                        If bDrawBeam Then
                             If i = myHero.MapX And j = myHero.MapY Then
                                 iNumberOfEyes += 1
                             End If
@@ -1287,7 +1287,7 @@ Public Class MazeGod_Main
                             Else
                                 k = 118
                             End If
-                            If bHkind Then
+                            If bClipped Then
                                 rectOrig = GetClippedRect(drawX, drawY, ssBackGround.Frame(k))
                                 If Not rectOrig.IsEmpty Then back.DrawFast(drawX, drawY, ssBackGround.surfaceAnimation, rectOrig, DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
 
@@ -1307,19 +1307,19 @@ Public Class MazeGod_Main
                     If Map(i, j).EYENorth = True Then
                         iEasternStart = j
                         l = i
-                        bKindaBeam = False
+                        bDrawBeam = False
                         For iEasternStart = j + 1 To j + 5
                             k = iEasternStart
                             MapConstrain(l, k)
                             If Map(l, k).Level2Frame = MazeGodTileType.Eye Then
                                 If iEasternStart > myHero.MapY Then
-                                    bKindaBeam = True
+                                    bDrawBeam = True
                                 End If
                                 Exit For
                             End If
 
                         Next iEasternStart
-                        If bKindaBeam Then
+                        If bDrawBeam Then
                             If i = myHero.MapX And j = myHero.MapY Then
                                 iNumberOfEyes += 1
                             End If
@@ -1331,7 +1331,7 @@ Public Class MazeGod_Main
                             Else
                                 k = 133
                             End If
-                            If bHkind Then
+                            If bClipped Then
                                 rectOrig = GetClippedRect(drawX, drawY, ssBackGround.Frame(k))
                                 If Not rectOrig.IsEmpty Then back.DrawFast(drawX, drawY, ssBackGround.surfaceAnimation, rectOrig, DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
 
@@ -1350,20 +1350,20 @@ Public Class MazeGod_Main
                     If Map(i, j).EYESouth = True Then
                         iEasternStart = j
                         l = i
-                        bKindaBeam = False
+                        bDrawBeam = False
                         For iEasternStart = j - 1 To j - 5 Step -1
                             k = iEasternStart
                             MapConstrain(l, k)
                             If Map(l, k).Level2Frame = MazeGodTileType.Eye Then
                                 If iEasternStart < myHero.MapY Then
-                                    bKindaBeam = True
+                                    bDrawBeam = True
                                 End If
                                 Exit For
                             End If
 
                         Next iEasternStart
 
-                        If bKindaBeam Then
+                        If bDrawBeam Then
                             If i = myHero.MapX And j = myHero.MapY Then
                                 iNumberOfEyes += 1
                             End If
@@ -1375,7 +1375,7 @@ Public Class MazeGod_Main
                             Else
                                 k = 133
                             End If
-                            If bHkind Then
+                            If bClipped Then
                                 rectOrig = GetClippedRect(drawX, drawY, ssBackGround.Frame(k))
                                 If Not rectOrig.IsEmpty Then back.DrawFast(drawX, drawY, ssBackGround.surfaceAnimation, rectOrig, DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
 
@@ -1402,7 +1402,7 @@ Public Class MazeGod_Main
                         Else
                             k = 133
                         End If
-                        If bHkind Then
+                        If bClipped Then
                             rectOrig = GetClippedRect(drawX, drawY, ssBackGround.Frame(k))
                             If Not rectOrig.IsEmpty Then
                                 back.DrawFast(drawX, drawY, ssBackGround.surfaceAnimation, rectOrig, DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
@@ -1425,7 +1425,7 @@ Public Class MazeGod_Main
                         Else
                             k = 118
                         End If
-                        If bHkind Then
+                        If bClipped Then
                             rectOrig = GetClippedRect(drawX, drawY, ssBackGround.Frame(k))
                             If Not rectOrig.IsEmpty Then back.DrawFast(drawX, drawY, ssBackGround.surfaceAnimation, rectOrig, DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
                             drawX = StartX
@@ -1448,7 +1448,7 @@ Public Class MazeGod_Main
                         Else
                             k = 130
                         End If
-                        If bHkind Then
+                        If bClipped Then
                             rectOrig = GetClippedRect(drawX, drawY, ssBackGround.Frame(k))
                             If Not rectOrig.IsEmpty Then
                                 back.DrawFast(drawX, drawY, ssBackGround.surfaceAnimation, rectOrig, DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
@@ -1468,7 +1468,7 @@ Public Class MazeGod_Main
                         Else
                             k = 113
                         End If
-                        If bHkind Then
+                        If bClipped Then
                             rectOrig = GetClippedRect(drawX, drawY, ssBackGround.Frame(k))
                             If Not rectOrig.IsEmpty Then back.DrawFast(drawX, drawY, ssBackGround.surfaceAnimation, rectOrig, DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
                             drawX = StartX
@@ -1485,7 +1485,7 @@ Public Class MazeGod_Main
                         Else
                             k = 98
                         End If
-                        If bHkind Then
+                        If bClipped Then
                             rectOrig = GetClippedRect(drawX, drawY, ssBackGround.Frame(k))
                             If Not rectOrig.IsEmpty Then
                                 back.DrawFast(drawX, drawY, ssBackGround.surfaceAnimation, rectOrig, DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
@@ -1504,7 +1504,7 @@ Public Class MazeGod_Main
                         Else
                             k = 115
                         End If
-                        If bHkind Then
+                        If bClipped Then
                             rectOrig = GetClippedRect(drawX, drawY, ssBackGround.Frame(k))
                             If Not rectOrig.IsEmpty Then back.DrawFast(drawX, drawY, ssBackGround.surfaceAnimation, rectOrig, DrawFastFlags.DoNotWait Or DrawFastFlags.SourceColorKey)
                             drawX = StartX
@@ -1567,15 +1567,15 @@ Public Class MazeGod_Main
                         If myHero.MapX < MapSizeX / 2 And x2 > MapSizeX / 2 Then x2 -= MapSizeX
                         If myHero.MapX > MapSizeX / 2 And x2 < MapSizeX / 2 Then x2 += MapSizeX
 
-                        Dim numm1 As Integer = xCol - x2
-                        Dim numm2 As Integer = x2 - xCol
+                        Dim toFirst As Integer = xCol - x2
+                        Dim toSecond As Integer = x2 - xCol
                         ' Either branch gives x2 - xCol, so pt2 lands on the centre of the second
                         ' pad's adjusted tile.
-                        Dim DeltaX As Integer = (IIf(numm1 < numm2, -numm1, numm2))
+                        Dim DeltaX As Integer = (IIf(toFirst < toSecond, -toFirst, toSecond))
 
-                        numm1 = yCol - y2
-                        numm2 = y2 - yCol
-                        Dim DeltaY As Integer = (IIf(numm1 < numm2, -numm1, numm2))
+                        toFirst = yCol - y2
+                        toSecond = y2 - yCol
+                        Dim DeltaY As Integer = (IIf(toFirst < toSecond, -toFirst, toSecond))
 
                         Dim StartX As Integer = 150 + ((xCol - (myHero.MapX - 5)) * 50)
                         Dim StartY As Integer = 50 + ((yCol - (myHero.MapY - 5)) * 50)
@@ -1933,11 +1933,11 @@ Public Class MazeGod_Main
 
         ' Foreground, non-exclusive keyboard access. It is lost whenever the window deactivates,
         ' hence the re-acquire in Activated and at the start of every read.
-        Dim Form As Microsoft.DirectX.DirectInput.CooperativeLevelFlags = Microsoft.DirectX.DirectInput.CooperativeLevelFlags.NonExclusive
-        Form = Form Or Microsoft.DirectX.DirectInput.CooperativeLevelFlags.Foreground
+        Dim coopFlags As Microsoft.DirectX.DirectInput.CooperativeLevelFlags = Microsoft.DirectX.DirectInput.CooperativeLevelFlags.NonExclusive
+        coopFlags = coopFlags Or Microsoft.DirectX.DirectInput.CooperativeLevelFlags.Foreground
         diDevice = New Microsoft.DirectX.DirectInput.Device(SystemGuid.Keyboard)
         Try
-            diDevice.SetCooperativeLevel(Me, Form)
+            diDevice.SetCooperativeLevel(Me, coopFlags)
         Catch ex As InputException
             MessageBox.Show("SetCooperativeLevel() returned " & _
              "ErrorCode.Unsupported." & ControlChars.Lf & _
