@@ -281,7 +281,7 @@ Public Class MazeGod_Main
     End Sub
 
     Private Sub ProcessNextFrame()
-        ' [C] Process objects for new frame.
+        ' Process objects for new frame.
         DisplayFrameEditor()
     End Sub
 
@@ -313,7 +313,7 @@ Public Class MazeGod_Main
             fpsCount = 0.0
         End If
 
-        ' [D] Display current frame...
+        ' Display current frame...
 
         ' Erase the background and send the backbuffer to the front
         back.ColorFill(0)  ' Clear the backbuffer
@@ -424,7 +424,7 @@ Public Class MazeGod_Main
             fpsCount = 0.0
         End If
 
-        ' [D] Display current frame...
+        ' Display current frame...
 
         ' Erase the background and send the backbuffer to the front
         back.ColorFill(0)  ' Clear the backbuffer
